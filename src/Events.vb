@@ -605,8 +605,33 @@ StimCanceled:
         OnStimulateSelected = ""
     End Function
 
+    ' OnCreateAllStimuli is called whenever the stimuli of all items are to be created.
     Public Sub OnCreateAllStimuli()
-        
+
+        Dim szErr As String
+        Dim lItem As Integer
+        Dim lChannel As Integer
+        Dim szFile As String
+
+        With ItemList
+            frmMain.SetProgressbar(0)
+            For lItem = 0 To .ItemCount - 1
+                ' Create the left and right stimulus when it does not exist yet.
+                For lChannel = 0 To 1
+                    szFile = CreateStimFileName(lItem, lChannel)
+                    szErr = ""
+                    If Not CheckStimulationFile(szFile) Then szErr = CreateStimulus(lItem, lChannel, szFile)
+                    If Len(szErr) Then
+                        MsgBox(szErr, MsgBoxStyle.Critical, "Create All Stimuli")
+                        Exit Sub
+                    End If
+                Next lChannel
+                frmMain.SetProgressbar(CSng(lItem + 1) / .ItemCount * 100)
+                System.Windows.Forms.Application.DoEvents()
+            Next lItem
+        End With
+
+        frmMain.SetStatus("All stimuli created.")
     End Sub
 
     ' OnStimulateAll is called whenever all items are to be stimulated.
