@@ -324,7 +324,7 @@ Module Events
 
         ' Initialise the positions of the response buttons. -1 for no button
         ReDim lResponsePos(glExpAFC(lType) - 1)
-        For iLoop1 = 0 To UBound(lResponsePos) - 1
+        For iLoop1 = 0 To UBound(lResponsePos)
             lResponsePos(iLoop1) = -1
         Next iLoop1
 
