@@ -908,10 +908,10 @@ ExpError:
 
         OSC.SeparateCommand(szCmd, szSection)
 
-        ' Only the MIDI section is handled. With a wrong argument count a message appears but
-        ' parsing continues. A non-numeric note or velocity ends the handler.
+        ' Only the MIDI section is handled. A wrong argument count shows a message and ends the
+        ' handler, and so does a non-numeric note or velocity.
         If szSection = "MIDI" Then
-            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.")
+            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.") : Exit Sub
             If IsNumeric(varArgs(1)) Then lNote = Val(varArgs(1)) Else Exit Sub
             If IsNumeric(varArgs(2)) Then lVelocity = varArgs(2) Else Exit Sub
         End If
