@@ -866,6 +866,23 @@ ExpError:
     ' OnSnapshot is called whenever a result has to be displayed.
     Public Sub OnSnapshot()
 
+        Dim lRow As Integer
+        Dim lFirst As Integer
+
+        Select Case frmMain.ResultIndex
+            Case 0 ' Shuffle each condition
+                With ItemList
+                    ' Shuffle each run of items of one condition.
+                    For lRow = 1 To .ItemCount
+                        If lRow = .ItemCount OrElse .Item(lRow, "Condition") <> .Item(lFirst, "Condition") Then
+                            .Shuffle(lFirst, lRow - 1)
+                            lFirst = lRow
+                        End If
+                    Next lRow
+                End With
+            Case 1 ' Show and plot results
+                Call New frmResults().Show()
+        End Select
     End Sub
 
     ' OnConnect is called when the device is connected.
