@@ -33,7 +33,7 @@ Public Module Output
 
     Public Function StartStimulation() As String
         Console.WriteLine("Output: start")
-        WaitHP(mdStart, 0)
+        mdStart = Now.Ticks / 10000
         Return ""
     End Function
 
