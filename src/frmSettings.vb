@@ -36,9 +36,10 @@ Public Class frmSettings
 
         gblnSettingsForm = True
         grdSettings.Rows.Clear()
+        ' The constants' values and read-only state are shown by UpdateConstants below.
         For lIndex = 0 To UBound(gconstExp)
             With gconstExp(lIndex)
-                grdSettings.Rows.Add(.szName, CStr(.varValue), .szUnit, .szDescription)
+                grdSettings.Rows.Add(.szName, Nothing, .szUnit, .szDescription)
             End With
         Next lIndex
         For lIndex = 0 To UBound(gvarExp)
