@@ -316,11 +316,9 @@ Module Events
 
         ' Initialise the name of the keys 
         ' Make it be -1 for no keys...
-        Dim result() As String = Split(gszExpResponseNames(lType), ";")
-
         'Always present the buttons with the same graphic; use a separate nomenclature
         ' for the key caption.
-        frmExp.SetResponseNames(result, Nothing, Nothing, Nothing)
+        frmExp.SetResponseNames(Split(gszExpResponseNames(lType), ";"), Nothing, Nothing, Nothing)
 
         ' Initialise the positions of the response buttons. -1 for no button
         ReDim lResponsePos(glExpAFC(lType) - 1)
