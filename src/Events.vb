@@ -93,7 +93,7 @@ Module Events
             .varDefault = CStr(1)
         End With
 
-        'StreamededHald
+        '# of interferers in each half (STREAMED)
         With gconstExp(4)
             .szName = "# of Interferers" '# Preceding Interferers"
             .szDescription = "Sets the number of preceding and the number of following interferers (STREAMED condition)."
@@ -186,7 +186,7 @@ Module Events
             .varDefault = CStr(1)
         End With
 
-        'sets up the expl'ores with the value it has to cover.
+        'sets up the variables with the values they have to cover.
         'do not change this line below.
         gvarExp = New ExpVariable(8) {}
 
